@@ -7,6 +7,7 @@ using System.Web.UI.WebControls;
 using AspNetForums.Components;
 using AspNetForums.Controls;
 using AspNetForums.Enumerations;
+using PasswordRecovery = AspNetForums.Enumerations.PasswordRecovery;
 
 namespace AspNetForums.Admin {
   public class MemberConfiguration : Page {
@@ -122,6 +123,8 @@ namespace AspNetForums.Admin {
 
     public override void DataBind() {
       this.settings = SiteSettings.GetSiteSettings(ddlDomain.SelectedDomain);
+      foreach (ListControl list in new ListControl[] { optAllowLogin, optAllowNewUserRegistration, optAccountActivation, optPasswordRecovery, ddlPasswordFormat, optEnableUsernameChange, optAllowSignatures, optEnableSignatures, optAllowGender, optEnableAvatars, optEnableRemoteAvatars, AvatorDropDownList1 })
+        list.ClearSelection();
 
       optAllowLogin.Items.FindByValue(settings.AllowLogin.ToString()).Selected = true;
       optAllowNewUserRegistration.Items.FindByValue(settings.AllowNewUserRegistration.ToString()).Selected = true;
@@ -145,8 +148,7 @@ namespace AspNetForums.Admin {
       this.txtAvatarWidth.Text = settings.AvatarWidth.ToString();
 
 
-      if (this.AvatorDropDownList1.Items.FindByValue(((int)settings.AvatarUpload).ToString()).Selected)
-        this.AvatorDropDownList1.Items.FindByValue(((int)settings.AvatarUpload).ToString()).Selected = true;
+      this.AvatorDropDownList1.Items.FindByValue(((int)settings.AvatarUpload).ToString()).Selected = true;
 
 
       base.DataBind();

@@ -240,7 +240,7 @@ Partial Public Class SqlDataProvider
 
 
     Public Overrides Function FindDatabaseVersion(ByVal Major As Integer, ByVal Minor As Integer, ByVal Build As Integer) As IDataReader
-        SqlHelper.ExecuteNonQuery(Me.ConnectionString, Me.databaseOwner & ".Forums_FindDatabaseVersion", Major, Minor, Build)
+        Return SqlHelper.ExecuteReader(Me.ConnectionString, Me.databaseOwner & ".Forums_FindDatabaseVersion", Major, Minor, Build)
 
     End Function
 
@@ -403,9 +403,9 @@ Partial Public Class SqlDataProvider
                 If i = 0 Then
                     ' Each forum ID goes through Integer.Parse, so a non-numeric entry in
                     ' ForumSearch throws a FormatException before any query runs.
-                    wherestr(0) = wherestr(0) + " And T.ForumsID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
+                    wherestr(0) = wherestr(0) + " And T.ForumID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
                 Else
-                    wherestr(0) = wherestr(0) + " OR T.ForumsID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
+                    wherestr(0) = wherestr(0) + " OR T.ForumID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
                 End If
             Next
         End If
