@@ -17,10 +17,10 @@ listener.Start();
 var file = args.Length > 1 ? args[1] : "forums.db";
 while (true) {
   var client = listener.AcceptTcpClient();
-  new Thread(() => { try { new Session(client.GetStream(), file).Run(); } catch (IOException) { } finally { client.Close(); } }) { IsBackground = true }.Start();
+  new Thread(() => { try { using var session = new Session(client.GetStream(), file); session.Run(); } catch (IOException) { } finally { client.Close(); } }) { IsBackground = true }.Start();
 }
 
-class Session {
+class Session : IDisposable {
   const string DateFormat = "yyyy-MM-dd HH:mm:ss.fff";
   static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
   static readonly DateTime Epoch = new DateTime(1900, 1, 1);
@@ -38,6 +38,8 @@ class Session {
     db.CreateFunction("DATEADD", (string unit, double n, string date) => DateAdd(unit.ToLowerInvariant(), n, DateTime.Parse(date, CultureInfo.InvariantCulture)).ToString(DateFormat));
     Query("CREATE TABLE IF NOT EXISTS procedures (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, body TEXT)", null);
   }
+
+  public void Dispose() => db.Dispose();
 
   static DateTime DateAdd(string unit, double n, DateTime date) {
     switch (unit) {
@@ -255,7 +257,7 @@ class Session {
     if (type == null) return 's';
     if (type.Contains("bit")) return 'b';
     if (type.Contains("date")) return 'd';
-    if (type.Contains("int")) return values.All(v => v == DBNull.Value || Convert.ToInt64(v) == Convert.ToInt32(v)) ? 'i' : 'l';
+    if (type.Contains("int")) return values.Any(v => v is long n && n != (int)n) ? 'l' : 'i';
     if (type.Contains("float") || type.Contains("real") || type.Contains("double")) return 'f';
     if (type.Contains("binary") || type.Contains("blob")) return 'x';
     return 's';
