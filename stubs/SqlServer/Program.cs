@@ -22,6 +22,7 @@ while (true) {
 
 class Session : IDisposable {
   const string DateFormat = "yyyy-MM-dd HH:mm:ss.fff";
+  static readonly byte[] Version = { 15, 0, 7, 0xD0 };
   static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
   static readonly DateTime Epoch = new DateTime(1900, 1, 1);
   readonly Stream net;
@@ -59,8 +60,7 @@ class Session : IDisposable {
       switch (type) {
         case 0x12: PreLogin(); break;
         case 0x10:
-          w.Write((byte)0xAD); w.Write((ushort)(10 + 2 * "SqlServer".Length)); w.Write((byte)1);
-          w.Write(new byte[] { 0x74, 0, 0, 4 }); BVarChar("SqlServer"); w.Write(new byte[] { 15, 0, 7, 0xD0 });
+          Token(0xAD, () => { w.Write((byte)1); w.Write(new byte[] { 0x74, 0, 0, 4 }); BVarChar("SqlServer"); w.Write(Version); });
           EnvChange(4, () => BVarChar("4096"), () => BVarChar("4096"));
           EnvChange(7, () => { w.Write((byte)5); w.Write(Collation); }, () => w.Write((byte)0));
           Done(0xFD, 0, 0); break;
@@ -105,7 +105,7 @@ class Session : IDisposable {
 
   void PreLogin() {
     byte[] options = { 0, 0, 26, 0, 6, 1, 0, 32, 0, 1, 2, 0, 33, 0, 1, 3, 0, 34, 0, 4, 4, 0, 38, 0, 1, 0xFF };
-    w.Write(options); w.Write(new byte[] { 15, 0, 7, 0xD0, 0, 0 }); w.Write((byte)2); w.Write((byte)0); w.Write(0); w.Write((byte)0);
+    w.Write(options); w.Write(Version); w.Write((ushort)0); w.Write((byte)2); w.Write((byte)0); w.Write(0); w.Write((byte)0);
   }
 
   void BVarChar(string s) { w.Write((byte)s.Length); w.Write(Encoding.Unicode.GetBytes(s)); }
