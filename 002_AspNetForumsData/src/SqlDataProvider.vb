@@ -330,7 +330,7 @@ Partial Public Class SqlDataProvider
 
             Dim buffer As Byte()
 
-            ReDim buffer(stream.Length)
+            ReDim buffer(stream.Length - 1)
 
             stream.Read(buffer, 0, buffer.Length)
 
@@ -403,21 +403,23 @@ Partial Public Class SqlDataProvider
                 If i = 0 Then
                     ' Each forum ID goes through Integer.Parse, so a non-numeric entry in
                     ' ForumSearch throws a FormatException before any query runs.
-                    wherestr(0) = wherestr(0) + " And T.ForumID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
+                    wherestr(0) = wherestr(0) + " And (T.ForumID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
                 Else
                     wherestr(0) = wherestr(0) + " OR T.ForumID='" + Integer.Parse(searchforums(i).Trim()).ToString() + "'"
                 End If
             Next
+            wherestr(0) = wherestr(0) + ")"
         End If
 
         If Not useridStrings Is Nothing Then
             For i = 0 To useridStrings.Length - 1
                 If i = 0 Then
-                    wherestr(1) = wherestr(1) + " AND T.UserID='" + useridStrings(i) + "'"
+                    wherestr(1) = wherestr(1) + " AND (T.UserID='" + useridStrings(i) + "'"
                 Else
                     wherestr(1) = wherestr(1) + " OR T.UserID='" + useridStrings(i) + "'"
                 End If
             Next
+            wherestr(1) = wherestr(1) + ")"
         End If
 
         If inputString <> "" Then
@@ -468,6 +470,7 @@ Partial Public Class SqlDataProvider
         cmd.Parameters.Add("@PageIndex", SqlDbType.Int).Value = pageIndex
         cmd.Parameters.Add("@PageSize", SqlDbType.Int).Value = pageSize
 
+        Try
         cn.Open()
 
         dr = cmd.ExecuteReader()
@@ -484,14 +487,13 @@ Partial Public Class SqlDataProvider
         End If
         If (dr.NextResult) Then
             dr.Read()
-            ' Only the hundredths of a second in Duration are kept. For a duration of 1.25 s,
-            ' "ff" gives "25" and SearchDuration becomes 0.025.
             Dim search_Duration As Date = dr("Duration")
-            Dim sub_s As Integer = Convert.ToInt32(search_Duration.ToString("ff"))
-            resultSet.SearchDuration = sub_s / 1000.0
+            resultSet.SearchDuration = search_Duration.TimeOfDay.TotalSeconds
         End If
 
+        Finally
         cn.Close()
+        End Try
 
         Return resultSet
 

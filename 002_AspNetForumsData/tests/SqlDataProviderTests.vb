@@ -97,6 +97,7 @@ Public Class SqlDataProviderTests
         Assert.Equal("3/3", Search("world", ReturnSortEnum.Created, 1))
         Assert.Equal("1/1", Search("Hello world", ReturnSortEnum.Created, rule:=RegexRule.Exact))
         Assert.Equal("2/1", Search("world", ReturnSortEnum.Created, forums:="2,"))
+        Assert.Equal("1,2/2", Search("world", ReturnSortEnum.Created, forums:="1,2", dateBound:=30))
         Assert.Equal("3,2/2", Search("", ReturnSortEnum.MostViewed, userID:=6))
         Assert.Equal("2,1/2", Search("world", ReturnSortEnum.MostReplies, dateBound:=30))
         Dim e As ForumException = Assert.Throws(Of ForumException)(Function() Search("", ReturnSortEnum.Created))
