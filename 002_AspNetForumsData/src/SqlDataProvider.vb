@@ -267,7 +267,7 @@ Partial Public Class SqlDataProvider
 
             Return SiteSettingSet
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -304,7 +304,7 @@ Partial Public Class SqlDataProvider
             cn.Close()
             Return siteSettings
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
 
         End Try
 
@@ -345,7 +345,7 @@ Partial Public Class SqlDataProvider
             cmd.ExecuteNonQuery()
             cn.Close()
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
 
         End Try
         bf = Nothing
@@ -533,7 +533,7 @@ Partial Public Class SqlDataProvider
 
             Return ht_words
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -577,7 +577,7 @@ Partial Public Class SqlDataProvider
 
             cn.Close()
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Sub
@@ -610,7 +610,7 @@ Partial Public Class SqlDataProvider
 
             Return postSet
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
     End Function
 
@@ -672,7 +672,7 @@ Partial Public Class SqlDataProvider
             cmd = Nothing
             cn.Close()
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Sub
@@ -708,7 +708,7 @@ Partial Public Class SqlDataProvider
 
             Return result
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -755,7 +755,7 @@ Partial Public Class SqlDataProvider
 
             Return result
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -822,7 +822,7 @@ Partial Public Class SqlDataProvider
 
             cn.Close()
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Sub
@@ -864,7 +864,7 @@ Partial Public Class SqlDataProvider
 
             cn.Close()
         Finally
-            CType(cn, IDisposable).Dispose()
+            cn.Dispose()
         End Try
 
     End Sub
