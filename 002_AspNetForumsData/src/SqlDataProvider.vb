@@ -184,7 +184,7 @@ Partial Public Class SqlDataProvider
     Public Overrides Function GetProviderPath() As String
         ' Needs a current HTTP request, because the configured path is mapped through
         ' Server.MapPath.
-        Dim context As HttpContext = context.Current
+        Dim context As HttpContext = HttpContext.Current
         Dim path As String = Me.ProviderPath
 
         If path <> "" Then
