@@ -352,7 +352,7 @@ Partial Public Class SqlDataProvider
         stream = Nothing
     End Sub
 
-    Public Overrides Function GetSearchResults(ByVal pageIndex As Integer, ByVal pageSize As Integer, ByVal userID As Integer, ByVal searchsoption As AspNetForums.Components.SearchOption) As SearchResultSet
+    Public Overrides Function GetSearchResults(ByVal pageIndex As Integer, ByVal pageSize As Integer, ByVal userID As Integer, ByVal searchOption As AspNetForums.Components.SearchOption) As SearchResultSet
 
         Dim cn As SqlClient.SqlConnection
         Dim cmd As SqlClient.SqlCommand
@@ -370,12 +370,12 @@ Partial Public Class SqlDataProvider
                     "Where P.PostLevel='1' {0}{1} {2} {3} "
         Dim wherestr() As String
         ReDim wherestr(4)
-        Dim inputString As String = searchsoption.Word
+        Dim inputString As String = searchOption.Word
 
         'replace all non-alphanumeric characters with a space
         inputString = Regex.Replace(inputString, "[^\w]", " ", RegexOptions.Multiline Or RegexOptions.Compiled)
         'initial check for valid search
-        If searchsoption.userID <= 0 Then
+        If searchOption.UserID <= 0 Then
             ' With no user to filter on, an empty search word gives no query at all and raises
             ' NoResultSet.
             If inputString = "" Then
@@ -386,11 +386,11 @@ Partial Public Class SqlDataProvider
         Dim useridStrings() As String
         Dim searchforums() As String
 
-        If Not searchsoption.ForumSearch Is Nothing Then
-            searchforums = searchsoption.ForumSearch.TrimEnd(",").Split(",")
+        If Not searchOption.ForumSearch Is Nothing Then
+            searchforums = searchOption.ForumSearch.TrimEnd(",").Split(",")
         End If
 
-        Dim str As String = searchsoption.UserID.ToString().TrimEnd(",")
+        Dim str As String = searchOption.UserID.ToString().TrimEnd(",")
         useridStrings = str.Split(",")
 
         ' A user ID of 0 or an empty value means no user filter is added.
@@ -424,7 +424,7 @@ Partial Public Class SqlDataProvider
 
         If inputString <> "" Then
 
-            If searchsoption.RegexBody = RegexRule.Exact Then
+            If searchOption.RegexBody = RegexRule.Exact Then
                 wherestr(2) = " and P.Subject ='" + inputString + "'"
             Else
                 wherestr(2) = " and P.Subject Like '%" & inputString & "%'"
@@ -433,7 +433,7 @@ Partial Public Class SqlDataProvider
 
 
         'order the results the way the user wants them returned
-        Select Case searchsoption.ReturnSort
+        Select Case searchOption.ReturnSort
             Case ReturnSortEnum.Created
                 wherestr(4) = " Order by T.ThreadDate DESC"
 
@@ -447,10 +447,10 @@ Partial Public Class SqlDataProvider
         End Select
 
         'knock out results that are outside date options (ex 01/20/2001)
-        If searchsoption.DateBound > 0 Then
+        If searchOption.DateBound > 0 Then
             ' Keeps threads from the last DateBound days. With DateBound = 30, only threads
             ' dated on or after now minus 30 days match.
-            wherestr(3) = " and T.ThreadDate >= DATEADD(day,-" + searchsoption.DateBound.ToString() + ",getdate())"
+            wherestr(3) = " and T.ThreadDate >= DATEADD(day,-" + searchOption.DateBound.ToString() + ",getdate())"
         End If
 
         ' The array is passed as the format arguments. wherestr has five slots (0 to 4), and
